@@ -50,8 +50,9 @@ Public Class Sesion
                 End Select
                 Enviar()
             Loop
-        Catch ex As IOException
-        Catch ex As ObjectDisposedException
+        Catch ex As Exception
+            ' A broken or unserved message ends this connection only.
+            If Not TypeOf ex Is IOException Then Console.Error.WriteLine(ex.Message)
         Finally
             red.Close()
             sqlite.Close()
@@ -184,8 +185,8 @@ Public Class Sesion
         Done(&HFD, 0, 0)
     End Sub
 
-    Private Sub Terminar(ByVal orden As String)
-        Me.Orden(orden)
+    Private Sub Terminar(ByVal sentencia As String)
+        Orden(sentencia)
         enTransaccion = False
     End Sub
 
