@@ -134,12 +134,8 @@ Public Class Sesion
     ' sp_executesql: the statement, the parameters' declaration, then the parameters' values.
     Private Sub Rpc(ByVal r As BinaryReader)
         SaltarEncabezados(r)
-        Dim nombre = r.ReadUInt16()
-        If nombre = &HFFFF Then
-            If r.ReadUInt16() <> 10 Then Throw New InvalidDataException("only sp_executesql is served")
-        Else
-            Throw New InvalidDataException("only sp_executesql is served")
-        End If
+        ' A procedure given by number (&HFFFF), and that number 10.
+        If r.ReadUInt16() <> &HFFFF OrElse r.ReadUInt16() <> 10 Then Throw New InvalidDataException("only sp_executesql is served")
         r.ReadUInt16()
         Dim valores As New List(Of KeyValuePair(Of String, Object))
         While r.BaseStream.Position < r.BaseStream.Length
