@@ -6,7 +6,7 @@ Namespace Global.BD
     Public Class ABD
 
         Public Sub Abrir(ByVal conexion As SqlConnection)
-            ' The loaders call Abrir again on an open connection, which is left as it is.
+            ' Ultimo leaves the connection open for its reader; the next call keeps an open connection as it is.
             If conexion.State = ConnectionState.Closed Then
                 conexion.ConnectionString = ConfigurationManager.ConnectionStrings("Conexion").ConnectionString
                 conexion.Open()

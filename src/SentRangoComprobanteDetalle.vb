@@ -119,8 +119,9 @@ Public Class SentRangoComprobanteDetalle
             sql = ""
             ' The new CODRANGO is one more than the highest CODRANGO in the whole table, not per
             ' company or branch. For example, if the highest is 41 the new range gets 42, and an
-            ' empty table gives 1. NUMERIC(9,0) caps it at 999999999.
-            sql = "DECLARE @CODRANGO NUMERIC(9,0) SET @CODRANGO = (SELECT ISNULL(MAX(CODRANGO),0) + 1 FROM RANGOSACTIVOS )" & _
+            ' empty table gives 1. NUMERIC(9,0) caps it at 999999999. UPDLOCK and HOLDLOCK keep the
+            ' read until Commit, so two inserts at once do not take the same CODRANGO.
+            sql = "DECLARE @CODRANGO NUMERIC(9,0) SET @CODRANGO = (SELECT ISNULL(MAX(CODRANGO),0) + 1 FROM RANGOSACTIVOS WITH (UPDLOCK, HOLDLOCK))" & _
             "INSERT INTO RANGOSACTIVOS(CODRANGO,CODEMPRESA,CODSUCURSAL,CODCOMPROBANTE, RANGO1, RANGO2, ULTIMO, IMPRESORA,PUNTOEXPEDICION,NroTimbrado,FechaValidez,ACTIVO, FECHAINICIOVALIDEZ) VALUES (@CODRANGO, " & Codigo_Empresa & ", " & Codigo_Sucursal & "," & _
             " " & Codigo_Comprobante & " ," & Rango1 & ", " & Rango2 & "," & ULTIMO & ",@IMPRESORA,@PUNTOEXP,@NROTIMBRADO,@FECHAVALIDEZ," & Activo & ",@FECHAINICIOVALIDEZ)"
             cmd.CommandText = sql
@@ -196,7 +197,7 @@ Public Class SentRangoComprobanteDetalle
 
 
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
@@ -419,7 +420,7 @@ Public Class SentRangoComprobanteDetalle
             MsgBox("Error en consulta a base de datos")
 
         Finally
-            ser.Abrir(sqlc)
+            ser.Cerrar(sqlc)
         End Try
         Return dt
     End Function
@@ -446,7 +447,7 @@ Public Class SentRangoComprobanteDetalle
             MsgBox("Error en consulta a base de datos")
 
         Finally
-            ser.Abrir(sqlc)
+            ser.Cerrar(sqlc)
         End Try
         Return dt
     End Function
@@ -470,7 +471,7 @@ Public Class SentRangoComprobanteDetalle
             MsgBox("Error en consulta a base de datos")
 
         Finally
-            ser.Abrir(sqlc)
+            ser.Cerrar(sqlc)
         End Try
         Return dt
     End Function
@@ -637,7 +638,7 @@ Public Class SentRangoComprobanteDetalle
 
 
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
@@ -674,7 +675,7 @@ Public Class SentRangoComprobanteDetalle
 
 
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
@@ -776,7 +777,7 @@ Public Class SentRangoComprobanteDetalle
 
 
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
@@ -804,7 +805,7 @@ Public Class SentRangoComprobanteDetalle
             Return dr.Item("maximo")
 
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(sqlc)
         End Try
 
@@ -826,7 +827,7 @@ Public Class SentRangoComprobanteDetalle
             Return dr.Item("maximo")
 
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(sqlc)
         End Try
     End Function
@@ -997,7 +998,7 @@ Public Class SentRangoComprobanteDetalle
             MsgBox("Error en consulta a base de datos")
 
         Finally
-            ser.Abrir(sqlc)
+            ser.Cerrar(sqlc)
         End Try
         Return dt
     End Function
@@ -1021,7 +1022,7 @@ Public Class SentRangoComprobanteDetalle
             MsgBox("Error en consulta a base de datos")
 
         Finally
-            ser.Abrir(sqlc)
+            ser.Cerrar(sqlc)
         End Try
         Return dt
     End Function

@@ -49,6 +49,7 @@ Public Class DetPcPruebas
         Asignar("127.0.0.15", 2)
         Asignar("127.0.0.16", 1)
         Dim filas = rangos.CargarDetPc(1, "127.0.0.15", 1).Rows.Cast(Of DataRow).OrderBy(Function(f) CLng(f("CODCOMPROBANTE"))).ToList()
+        Assert.True(Servidor.Cerrada(rangos))
         Assert.Equal({"FC", "FCR"}, filas.Select(Function(f) CStr(f("NUMTIPOCOMPRO"))))
         Assert.Equal({"Factura contado", "31/12/2027"}, {filas(0)("DESCOMPROBANTE"), filas(0)("FECHAVALIDEZ")})
     End Sub

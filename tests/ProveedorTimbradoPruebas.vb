@@ -43,9 +43,11 @@ Public Class ProveedorTimbradoPruebas
         Agregar(1, "T4001")
         Agregar(2, "T4002")
         Dim lista = rangos.CargarDetPcPROVEEDORTIMBRADO(1, 1)
+        Assert.True(Servidor.Cerrada(rangos))
         Assert.Equal({"Ana Gomez", "001-001", "T4001", "31/12/2027", "SI", "P001"}, lista.Select("NUMTIMBRADO = 'T4001'").Single().ItemArray.Skip(1).Where(Function(v) TypeOf v Is String))
         ' A blank surname falls back to the first name.
         Assert.Equal("Luis", Buscar(2, "T4002").Single()("APELLIDO"))
+        Assert.True(Servidor.Cerrada(rangos))
         Assert.Empty(Buscar(1, "T4002"))
     End Sub
 End Class

@@ -41,8 +41,10 @@ Public Class RangosActivosPruebas
     Public Sub CargarListaLosRangosDeLaEmpresaYBuscarEncuentraUno()
         Dim codigo = Agregar(4001)
         Dim f = rangos.CargarDetPcRANGOSACTIVOS(1, 1).Rows.Cast(Of DataRow).Single(Function(r) CLng(r("CODRANGO")) = codigo)
+        Assert.True(Servidor.Cerrada(rangos))
         Assert.Equal({"FC", "Casa central", "001", "31/12/2027", "01/01/2027", "SI"}, {f("NUMTIPOCOMPRO"), f("DESCSUCURSAL"), f("NUMSUCURSAL"), f("FECHAVALIDEZ"), f("FECHAINICIOVALIDEZ"), f("ACTIVO")})
         Assert.Equal(4001L, CLng(rangos.CargarDetPcRANGOSACTIVOS_BUSCAR(1, codigo).Rows(0)("RANGO1")))
+        Assert.True(Servidor.Cerrada(rangos))
         Assert.Equal(0, rangos.CargarDetPcRANGOSACTIVOS(2, 1).Rows.Count)
         Assert.Equal(0, rangos.CargarDetPcRANGOSACTIVOS_BUSCAR(2, codigo).Rows.Count)
     End Sub

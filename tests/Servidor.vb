@@ -53,6 +53,11 @@ Public Class Servidor
         Assert.Equal({clave, "7"}, {a("CLAVE"), CStr(a("CODUSUARIO"))})
     End Sub
 
+    ''' <summary>Whether the instance's own connection is closed, as every call but Ultimo leaves it.</summary>
+    Public Shared Function Cerrada(ByVal rangos As SentRangoComprobanteDetalle) As Boolean
+        Return GetType(SentRangoComprobanteDetalle).GetField("sqlc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(rangos).State = ConnectionState.Closed
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         SqlConnection.ClearAllPools()
         proceso.Kill()

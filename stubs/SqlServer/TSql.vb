@@ -6,6 +6,8 @@ Public Module TSql
 
     Public Function Traducir(ByVal sql As String) As String
         sql = Declaracion(sql)
+        ' Table hints such as WITH (UPDLOCK, HOLDLOCK): SQLite's write transactions lock the whole database.
+        sql = Regex.Replace(sql, "\bWITH\s*\(\s*\w+(\s*,\s*\w+)*\s*\)", "", RegexOptions.IgnoreCase)
         sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
         ' CONVERT(VARCHAR(n), x, 103) gives the date as dd/mm/yyyy.
         sql = Regex.Replace(sql, "\bCONVERT\s*\(\s*VARCHAR\s*\(\s*\d+\s*\)\s*,\s*([\w.]+)\s*,\s*103\s*\)", "strftime('%d/%m/%Y', $1)", RegexOptions.IgnoreCase)
