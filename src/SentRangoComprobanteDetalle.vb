@@ -425,7 +425,7 @@ Public Class SentRangoComprobanteDetalle
         Return dt
     End Function
 
-#Region "CREAR NUEVAS FUNCIONALIDADES PARA RANGO ACTIVOS"
+#Region "CARGAR RANGOS ACTIVOS"
     Public Function CargarDetPcRANGOSACTIVOS(ByVal Codigo_empresa As Long, ByVal Codigo_Sucursal As Long) As DataTable
         dt.Rows.Clear()
 
